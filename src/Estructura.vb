@@ -1436,7 +1436,7 @@ Public Class Estructura
     End Function
     ''' <summary>
     ''' A missing trigger gets its Trigger text appended. One that exists but differs, once spaces,
-    ''' tabs, CR, CRLF and NUL are removed, is dropped on its table first and then recreated. Live
+    ''' tabs, CR, LF, CRLF and NUL are removed, is dropped on its table first and then recreated. Live
     ''' triggers not in the file are left alone.
     ''' </summary>
     Public Function CompararYActualizarTriggers() As String
@@ -1462,7 +1462,7 @@ Public Class Estructura
 120:                str = str.Replace(Chr(13) & Chr(10), "")
 130:                str = str.Replace(Chr(13), "")
 140:                str = str.Replace(Chr(9), "")
-150:                str = str.Replace(Chr(13), "")
+150:                str = str.Replace(Chr(10), "")
 160:                str = str.Replace(Chr(0), "")
 
 170:                Dim str1 As String = l(0).Trigger
@@ -1470,7 +1470,7 @@ Public Class Estructura
 190:                str1 = str1.Replace(Chr(13) & Chr(10), "")
 200:                str1 = str1.Replace(Chr(13), "")
 210:                str1 = str1.Replace(Chr(9), "")
-220:                str1 = str1.Replace(Chr(13), "")
+220:                str1 = str1.Replace(Chr(10), "")
 230:                str1 = str1.Replace(Chr(0), "")
 240:                If str1 <> str Then
 250:                    sqlTrig.AppendLine("DROP TRIGGER " & i2.NombreTriger & " ON " & i2.TablaDelEvento & ";" & i2.Trigger)
