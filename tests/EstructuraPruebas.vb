@@ -4,6 +4,7 @@
 Public Class EstructuraPruebas
     <Fact>
     Public Sub CrearBase_CreaLaBaseEnMinusculasYNoUnaQueYaExiste()
+        NuevoDirectorio()
         Dim nombre As String = "Prueba_" & Guid.NewGuid.ToString("N")
         cls_conexion.CadenaConexion = Servidor
         Assert.Equal(True, New Estructura().CrearBase(nombre))
