@@ -111,8 +111,8 @@ Public Class EstructuraTriggers
     ''' <summary>
     ''' Rebuilt on every read from Evento, so a value given to the setter is overwritten at the next
     ''' Get. For {"INSERT","UPDATE"} the loop gives "INSERT OR UPDATE OR ", the cut drops the last
-    ''' "OR " to leave "INSERT OR UPDATE ", and "OF sinc" is added. An empty list makes Substring
-    ''' throw.
+    ''' "OR " to leave "INSERT OR UPDATE ", and "OF sinc" is added, as it is to every list of several
+    ''' events that ends in UPDATE. An empty list makes Substring throw.
     ''' </summary>
     Public Property Eventos As String
         Get
@@ -123,7 +123,7 @@ Public Class EstructuraTriggers
             ' For a single event this leaves a trailing space ("INSERT "), which the constructor
             ' removes with Trim.
             Texto = Texto.Substring(0, Texto.Length - 3)
-            If Evento.Count > 1 Then Texto &= "OF sinc"
+            If Evento.Count > 1 AndAlso Evento.Last = "UPDATE" Then Texto &= "OF sinc"
             _Eventos = Texto
             Return _Eventos
         End Get

@@ -411,7 +411,7 @@ Public Class Estructura
 
 10:         Dim estruct As New List(Of EstructuraValores)
             ' The INSERT column list and every VALUES list both follow ordinal_position, so values
-            ' line up with columns. A null becomes an empty string before formatting.
+            ' line up with columns. A null is written as NULL.
             Dim dt As DataTable
 20:         For Each i As String In ListaTablasDatos
 30:             Dim dte As DataTable = ObtenerEstructuraTabla(i)
@@ -446,33 +446,39 @@ Public Class Estructura
 250:                    Dim valor As String = ""
 260:                    If r2.Item(r1("column_name")) Is DBNull.Value Then
 270:                        valor = ""
+                        ElseIf TypeOf r2.Item(r1("column_name")) Is Date Then
+                            valor = CDate(r2.Item(r1("column_name"))).ToString("o")
 280:                    Else
 290:                        valor = r2.Item(r1("column_name"))
 300:                    End If
 
 310:                    valor = valor.Replace("""", "'")
 320:                    Select Case r1("data_type")
-                            ' Text and date/time values are quoted. Double quotes are first turned
-                            ' into single quotes and every single quote then into "´", so the
-                            ' literal cannot close early. double precision is turned into text in
-                            ' the current culture, so a decimal comma is switched to a point: 3,5
-                            ' becomes 3.5. ARRAY and USER-DEFINED columns only show a message and
-                            ' add no value.
+                            ' Text and date/time values are quoted, dates in ISO 8601 form. Double
+                            ' quotes are first turned into single quotes and every single quote then
+                            ' into "´", so the literal cannot close early. double precision, real
+                            ' and numeric are turned into text in the current culture, so a decimal
+                            ' comma is switched to a point: 3,5 becomes 3.5. ARRAY and USER-DEFINED
+                            ' columns only show a message and add no value; any other type is
+                            ' quoted.
                             Case "text", "character varying", "timestamp with time zone", "date", "timestamp without time zone", "time with time zone"
 
-330:                            valores &= "'" & valor.Replace("'", "´") & "',"
+330:                            valores &= If(r2.IsNull(r1("column_name")), "NULL", "'" & valor.Replace("'", "´") & "'") & ","
 
 340:                        Case "bigint", "integer", "boolean"
-350:                            valores &= valor & ","
+350:                            valores &= If(r2.IsNull(r1("column_name")), "NULL", valor) & ","
 
-360:                        Case "double precision"
-370:                            valores &= valor.ToString.Replace(",", ".") & ","
+360:                        Case "double precision", "real", "numeric"
+370:                            valores &= If(r2.IsNull(r1("column_name")), "NULL", valor.ToString.Replace(",", ".")) & ","
 
 380:                        Case "ARRAY"
 390:                            MsgBox("Array")
 
 400:                        Case "USER-DEFINED"
 410:                            MsgBox("USER-DEFINED")
+
+                        Case Else
+                            valores &= If(r2.IsNull(r1("column_name")), "NULL", "'" & valor.Replace("'", "´") & "'") & ","
 420:                    End Select
 430:                Next
 440:                valores = " Values (" & valores.Substring(0, valores.Length - 1) & ");"

@@ -13,12 +13,13 @@ Public Module Ayuda
 
     Private ReadOnly Referencia As New Lazy(Of String)(Function() NuevaBase(
         String.Concat(Semillas.Select(Function(t) "CREATE TABLE " & t & "(id bigserial PRIMARY KEY, nombre text);")) &
-        "CREATE TABLE clientes(id bigserial PRIMARY KEY, nombre text, activo boolean NOT NULL DEFAULT false, saldo double precision, alta date, sinc bigint);" &
+        "CREATE TABLE clientes(id bigserial PRIMARY KEY, nombre text, activo boolean NOT NULL DEFAULT false, saldo double precision, alta date, sinc bigint, nivel smallint, limite numeric, baja date);" &
         "INSERT INTO bancos(nombre) VALUES ('Banco ""Uno""'), ('Banco Dos');" &
-        "INSERT INTO clientes(nombre, activo, saldo, alta, sinc) VALUES ('O''Brien', true, 3.5, '2020-01-31', 7), ('Otro', false, 1, '2021-02-01', 8);" &
+        "INSERT INTO clientes(nombre, activo, saldo, alta, sinc, nivel, limite) VALUES ('O''Brien', true, 3.5, '2020-01-31', 7, 2, 10.25), ('Otro', false, 1, '2021-02-01', 8, 1, 0);" &
         Funciones &
         "CREATE TRIGGER tr_clientes BEFORE INSERT OR UPDATE OF sinc ON clientes FOR EACH ROW EXECUTE PROCEDURE marcar();" &
-        "CREATE TRIGGER tr_bancos BEFORE INSERT ON bancos FOR EACH ROW EXECUTE PROCEDURE marcar();"))
+        "CREATE TRIGGER tr_bancos BEFORE INSERT ON bancos FOR EACH ROW EXECUTE PROCEDURE marcar();" &
+        "CREATE TRIGGER tr_tiles BEFORE INSERT OR DELETE ON tiles FOR EACH ROW EXECUTE PROCEDURE marcar();"))
 
     ''' <summary>
     ''' Creates a database with CrearBase, points cls_conexion at it and runs sql there.

@@ -62,11 +62,18 @@ Public Class EstructuraPruebas
         UsarReferencia()
         Dim e As New Estructura
         Assert.True(e.CrearEstructuraDelIdeal())
-        Assert.True(e.GrabarDatosBasicos())
+        ' A day-first culture writes 31/01/2020 and 10,25.
+        Dim cultura As Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("es-ES")
+        Try
+            Assert.True(e.GrabarDatosBasicos())
+        Finally
+            Globalization.CultureInfo.CurrentCulture = cultura
+        End Try
         NuevaBase("CREATE TABLE bancos(id bigserial PRIMARY KEY, nombre text);INSERT INTO bancos(id, nombre) VALUES (2, 'Propio');")
         Assert.Equal("True", e.CompararBaseActualConIdeal())
         Assert.Equal("True", e.CompararEstructura())
-        Assert.Equal("1|O´Brien|t|3.5|2020-01-31|7", Valor("select string_agg(concat_ws('|', id, nombre, activo, saldo, alta, sinc), ';') from clientes"))
+        Assert.Equal("1|O´Brien|t|3.5|2020-01-31|7|2|10.25|nulo", Valor("select string_agg(concat_ws('|', id, nombre, activo, saldo, alta, sinc, nivel, limite, coalesce(baja::text, 'nulo')), ';') from clientes"))
         Assert.Equal("Banco ´Uno´;Propio", Valor("select string_agg(nombre, ';' order by id) from bancos"))
         Assert.Equal(3L, Valor("select nextval('bancos_id_seq')"))
         Assert.Equal(2L, Valor("select nextval('clientes_id_seq')"))
@@ -99,8 +106,8 @@ Public Class EstructuraPruebas
         Dim referencia As List(Of EstructuraTriggers) = e.RecuperarTriggersBase()
         Dim partes = Function(t As EstructuraTriggers) String.Join("|", t.NombreTriger, String.Join("~", t.Evento), t.TablaDelEvento, t.OrientacionDeLaAccion, t.TiempoDeLaAccion)
         Assert.Equal("True|Grabacion correcta de Trigger", e.GrabarTriggerIdeal(referencia))
-        Assert.Equal({"tr_bancos|INSERT|bancos|ROW|BEFORE", "tr_clientes|INSERT~UPDATE|clientes|ROW|BEFORE"}, e.CargarTriggerIdeal().Select(partes))
-        NuevaBase("CREATE TABLE bancos(id bigserial PRIMARY KEY, sinc bigint);CREATE TABLE clientes(id bigserial PRIMARY KEY, sinc bigint);" & Funciones &
+        Assert.Equal({"tr_bancos|INSERT|bancos|ROW|BEFORE", "tr_clientes|INSERT~UPDATE|clientes|ROW|BEFORE", "tr_tiles|INSERT~DELETE|tiles|ROW|BEFORE"}, e.CargarTriggerIdeal().Select(partes))
+        NuevaBase("CREATE TABLE bancos(id bigserial PRIMARY KEY, sinc bigint);CREATE TABLE clientes(id bigserial PRIMARY KEY, sinc bigint);CREATE TABLE tiles(id bigserial PRIMARY KEY, sinc bigint);" & Funciones &
                   "CREATE TRIGGER tr_bancos AFTER INSERT ON bancos FOR EACH ROW EXECUTE PROCEDURE marcar();")
         Assert.Equal("True|Trigger Actualizados", e.CompararYActualizarTriggers())
         Dim actuales As List(Of EstructuraTriggers) = e.RecuperarTriggersBase()
