@@ -445,7 +445,8 @@ Public Class Estructura
 
 250:                    Dim valor As String = ""
 260:                    If r2.Item(r1("column_name")) Is DBNull.Value Then
-270:                        valor = ""
+270:                        valores &= "NULL,"
+                            Continue For
                         ElseIf TypeOf r2.Item(r1("column_name")) Is Date Then
                             valor = CDate(r2.Item(r1("column_name"))).ToString("o")
 280:                    Else
@@ -463,13 +464,13 @@ Public Class Estructura
                             ' quoted.
                             Case "text", "character varying", "timestamp with time zone", "date", "timestamp without time zone", "time with time zone"
 
-330:                            valores &= If(r2.IsNull(r1("column_name")), "NULL", "'" & valor.Replace("'", "´") & "'") & ","
+330:                            valores &= "'" & valor.Replace("'", "´") & "',"
 
 340:                        Case "bigint", "integer", "boolean"
-350:                            valores &= If(r2.IsNull(r1("column_name")), "NULL", valor) & ","
+350:                            valores &= valor & ","
 
 360:                        Case "double precision", "real", "numeric"
-370:                            valores &= If(r2.IsNull(r1("column_name")), "NULL", valor.ToString.Replace(",", ".")) & ","
+370:                            valores &= valor.ToString.Replace(",", ".") & ","
 
 380:                        Case "ARRAY"
 390:                            MsgBox("Array")
@@ -478,7 +479,7 @@ Public Class Estructura
 410:                            MsgBox("USER-DEFINED")
 
                         Case Else
-                            valores &= If(r2.IsNull(r1("column_name")), "NULL", "'" & valor.Replace("'", "´") & "'") & ","
+                            valores &= "'" & valor.Replace("'", "´") & "',"
 420:                    End Select
 430:                Next
 440:                valores = " Values (" & valores.Substring(0, valores.Length - 1) & ");"
