@@ -42,8 +42,8 @@ Public Class EstructuraTriggers
             Return _Trigger
         End Get
         Set(value As String)
-            ' Removes Chr(0) characters from the statement text. A Nothing value throws here.
-            value = value.Replace(Chr(0), "")
+            ' Removes NUL characters from the statement text. A Nothing value throws here.
+            value = value.Replace(vbNullChar, "")
             _Trigger = value
         End Set
     End Property

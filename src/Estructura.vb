@@ -1110,19 +1110,19 @@ Public Class Estructura
 20:         Dim sql As String = ""
 
 
-30:         sql = "DROP FUNCTION IF EXISTS " & Nw_estructura.Nombre & "(" & tiposArgumentos & ");" & Chr(13)
+30:         sql = "DROP FUNCTION IF EXISTS " & Nw_estructura.Nombre & "(" & tiposArgumentos & ");" & vbCr
 40:         If Nw_estructura.Argumentos.Count = 0 And Nw_estructura.TipoArgumento.Count > 0 Then
-50:             sql &= " CREATE OR REPLACE FUNCTION " & Nw_estructura.Nombre & "(" & Formar_TipoArgumentos(Nw_estructura.TipoArgumento) & ") " & Chr(13)
+50:             sql &= " CREATE OR REPLACE FUNCTION " & Nw_estructura.Nombre & "(" & Formar_TipoArgumentos(Nw_estructura.TipoArgumento) & ") " & vbCr
 60:         Else
-70:             sql &= " CREATE OR REPLACE FUNCTION " & Nw_estructura.Nombre & "(" & Formar_TipoArgumentos_Argumento(Nw_estructura.Argumentos, Nw_estructura.TipoArgumento) & ") " & Chr(13)
+70:             sql &= " CREATE OR REPLACE FUNCTION " & Nw_estructura.Nombre & "(" & Formar_TipoArgumentos_Argumento(Nw_estructura.Argumentos, Nw_estructura.TipoArgumento) & ") " & vbCr
 80:         End If
-90:         sql &= " RETURNS " & Formar_Retorno(Nw_estructura.ValorRetorno) & " AS " & Chr(13)
-100:        sql &= " $BODY$ " & Chr(13)
-110:        sql &= Nw_estructura.Body & Chr(13)
-120:        sql &= " $BODY$ " & Chr(13)
-130:        sql &= " LANGUAGE " & Nw_estructura.Language & " VOLATILE " & Chr(13)
-140:        sql &= " COST " & Nw_estructura.Cost & ";" & Chr(13)
-150:        sql &= " ALTER FUNCTION " & Nw_estructura.Nombre & "(" & tiposArgumentos & ")" & Chr(13)
+90:         sql &= " RETURNS " & Formar_Retorno(Nw_estructura.ValorRetorno) & " AS " & vbCr
+100:        sql &= " $BODY$ " & vbCr
+110:        sql &= Nw_estructura.Body & vbCr
+120:        sql &= " $BODY$ " & vbCr
+130:        sql &= " LANGUAGE " & Nw_estructura.Language & " VOLATILE " & vbCr
+140:        sql &= " COST " & Nw_estructura.Cost & ";" & vbCr
+150:        sql &= " ALTER FUNCTION " & Nw_estructura.Nombre & "(" & tiposArgumentos & ")" & vbCr
 160:        sql &= " OWNER TO " & Formar_OWNER(Nw_estructura.Owner) & ";"
 
 170:        Return sql
@@ -1405,7 +1405,7 @@ Public Class Estructura
 30:         Dim sql As New System.Text.StringBuilder
             ' The read buffer is one byte longer than the file, so the decoded text ends in a NUL
             ' character. That NUL stays in the last record's final field, and the trigger
-            ' comparison strips Chr(0) for that reason.
+            ' comparison strips NUL for that reason.
             Dim lstT As List(Of EstructuraTriggers)
 
 40:         If File.Exists(Info) Then
@@ -1466,19 +1466,19 @@ Public Class Estructura
                     'eliminar espacios blancos
 100:                Dim str As String = i2.Trigger
 110:                str = str.Replace(" ", "")
-120:                str = str.Replace(Chr(13) & Chr(10), "")
-130:                str = str.Replace(Chr(13), "")
-140:                str = str.Replace(Chr(9), "")
-150:                str = str.Replace(Chr(10), "")
-160:                str = str.Replace(Chr(0), "")
+120:                str = str.Replace(vbCrLf, "")
+130:                str = str.Replace(vbCr, "")
+140:                str = str.Replace(vbTab, "")
+150:                str = str.Replace(vbLf, "")
+160:                str = str.Replace(vbNullChar, "")
 
 170:                Dim str1 As String = l(0).Trigger
 180:                str1 = str1.Replace(" ", "")
-190:                str1 = str1.Replace(Chr(13) & Chr(10), "")
-200:                str1 = str1.Replace(Chr(13), "")
-210:                str1 = str1.Replace(Chr(9), "")
-220:                str1 = str1.Replace(Chr(10), "")
-230:                str1 = str1.Replace(Chr(0), "")
+190:                str1 = str1.Replace(vbCrLf, "")
+200:                str1 = str1.Replace(vbCr, "")
+210:                str1 = str1.Replace(vbTab, "")
+220:                str1 = str1.Replace(vbLf, "")
+230:                str1 = str1.Replace(vbNullChar, "")
 240:                If str1 <> str Then
 250:                    sqlTrig.AppendLine("DROP TRIGGER " & i2.NombreTriger & " ON " & i2.TablaDelEvento & ";" & i2.Trigger)
 260:                End If
@@ -1554,7 +1554,7 @@ Public Class Estructura
                 Else
                     Threading.Thread.Sleep(500)
 
-70:                 sql = "CREATE DATABASE " & NombreBaseSql(BaseDatos) & Chr(13) & " WITH ENCODING='UTF8' " & Chr(13) & " OWNER=postgres " & Chr(13) & " CONNECTION LIMIT=-1;"
+70:                 sql = "CREATE DATABASE " & NombreBaseSql(BaseDatos) & vbCr & " WITH ENCODING='UTF8' " & vbCr & " OWNER=postgres " & vbCr & " CONNECTION LIMIT=-1;"
 
 90:                 Try
 100:                    resul = (New cls_conexion).RetEscalar(sql)
