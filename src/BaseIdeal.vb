@@ -14,17 +14,17 @@ Public Class EstructuraTriggers
     ''' orientation" and "action;", each on its own line. The timing text goes in without Trim,
     ''' unlike the other parts.
     ''' </summary>
-    Public Sub New(ByVal Nombre_Trigger As String, ByVal Evento_Trigger As List(Of String), ByVal Tabla As String, ByVal Orientacion_de_la_Accion As String, ByVal Tiemp_de_la_accion As String, ByVal Estado_de_la_Accion As String)
+    Public Sub New(ByVal Nombre_Trigger As String, ByVal Evento_Trigger As List(Of String), ByVal Tabla As String, ByVal Orientacion_de_la_Accion As String, ByVal Tiempo_de_la_accion As String, ByVal Estado_de_la_Accion As String)
         Try
 10:         NombreTriger = Nombre_Trigger.Trim
 20:         Evento = Evento_Trigger
 30:         TablaDelEvento = Tabla
 40:         OrientacionDeLaAccion = Orientacion_de_la_Accion
-50:         TiempoDeLaAccion = Tiemp_de_la_accion
+50:         TiempoDeLaAccion = Tiempo_de_la_accion
 60:         EstadoDeLaAccion = Estado_de_la_Accion.Trim
 70:         Dim Inst As String = ""
 80:         Inst = "CREATE TRIGGER " & Nombre_Trigger.Trim & vbCrLf
-90:         Inst &= Tiemp_de_la_accion & " " & Eventos.Trim & vbCrLf
+90:         Inst &= Tiempo_de_la_accion & " " & Eventos.Trim & vbCrLf
 100:        Inst &= "ON " & Tabla.Trim & vbCrLf
 110:        Inst &= "FOR EACH " & OrientacionDeLaAccion.Trim & vbCrLf
 120:        Inst &= Estado_de_la_Accion.Trim & ";"

@@ -114,7 +114,7 @@ Public Class Estructura
     End Function
 
 #Region "Comparar Bases"
-    Private Function ObtenerEstrurcturaBaseActual() As DataTable
+    Private Function ObtenerEstructuraBaseActual() As DataTable
 
         Return ObtenerEstructuraTodasLasTablas().Tables(0)
 
@@ -190,7 +190,7 @@ Public Class Estructura
 
     End Function
     Public Function CompararBaseActualConIdeal() As String
-        Dim BaseActual As DataTable = ObtenerEstrurcturaBaseActual()
+        Dim BaseActual As DataTable = ObtenerEstructuraBaseActual()
         ' When ideal.ideal is absent this is Nothing and ActualizarBase throws; there is no Catch
         ' here, so the exception reaches the caller.
         Dim BaseIdeal As DataTable = CargarEstructuraIdeal()
@@ -415,21 +415,21 @@ Public Class Estructura
             Dim dt As DataTable
 20:         For Each i As String In ListaTablasDatos
 30:             Dim dte As DataTable = ObtenerEstructuraTabla(i)
-40:             Dim contador As Integer = 0
+40:             Dim idMaximo As Integer = 0
 50:             Select Case i
 
                     ' Only clientes rows with id up to 1 are kept; every other table is copied
                     ' whole. Each table in ListaTablasDatos needs an id column, used for ordering
                     ' and as the record key.
                     Case "clientes"
-60:                     contador = 1
+60:                     idMaximo = 1
 70:                 Case Else
-80:                     contador = 0
+80:                     idMaximo = 0
 90:             End Select
-110:            If contador = 0 Then
+110:            If idMaximo = 0 Then
 120:                dt = (New cls_conexion).Ds("Select * from " & i & " order by id", "t1").Tables("t1")
 130:            Else
-140:                dt = (New cls_conexion).Ds("Select * from " & i & " where id<=" & contador & " order by id", "t1").Tables("t1")
+140:                dt = (New cls_conexion).Ds("Select * from " & i & " where id<=" & idMaximo & " order by id", "t1").Tables("t1")
 150:            End If
 
 160:            Dim strInsert As String = ""
@@ -780,9 +780,9 @@ Public Class Estructura
                 Dim Argumentos() As String
 150:            If CA.BaseType.Name = "Array" Then
 160:                Argumentos = r("proargnames")
-170:                Dim lstArgumenatos As New List(Of String)
-180:                lstArgumenatos.AddRange(Argumentos)
-190:                fun.Argumentos = lstArgumenatos
+170:                Dim lstArgumentos As New List(Of String)
+180:                lstArgumentos.AddRange(Argumentos)
+190:                fun.Argumentos = lstArgumentos
 
 200:            End If
 210:            If r("proargtypes").ToString.Length > 0 Then
@@ -913,18 +913,18 @@ Public Class Estructura
 290:                                listaTiposArgumentos.Add(i.Trim)
 300:                            End If
 310:                        Next
-320:                        Dim dataValores As New EstructuraFunciones()
+320:                        Dim fun As New EstructuraFunciones()
 
-330:                        dataValores.Nombre = DatosFila(0).Trim
-340:                        dataValores.Argumentos = listaArgumentos
-350:                        dataValores.TipoArgumento = listaTiposArgumentos
-360:                        dataValores.Body = DatosFila(3)
-370:                        dataValores.Cost = DatosFila(4)
-380:                        dataValores.Language = DatosFila(5)
-390:                        dataValores.Owner = DatosFila(6)
-400:                        dataValores.ValorRetorno = DatosFila(7)
+330:                        fun.Nombre = DatosFila(0).Trim
+340:                        fun.Argumentos = listaArgumentos
+350:                        fun.TipoArgumento = listaTiposArgumentos
+360:                        fun.Body = DatosFila(3)
+370:                        fun.Cost = DatosFila(4)
+380:                        fun.Language = DatosFila(5)
+390:                        fun.Owner = DatosFila(6)
+400:                        fun.ValorRetorno = DatosFila(7)
 
-410:                        estruct.Add(dataValores)
+410:                        estruct.Add(fun)
 420:                    End If
 430:                End If
 440:            Next
@@ -993,32 +993,31 @@ Public Class Estructura
 
     End Function
     ''' <summary>
-    ''' fActual walks the ideal list and fIdeal the live list. An ideal function is kept only if a
-    ''' live one has the same name, return type, argument names and argument types. Its body must
-    ''' also be equal after Trim and removal of spaces, tabs and CR. Otherwise it is dropped and
-    ''' recreated.
+    ''' An ideal function is kept only if a live one has the same name, return type, argument names
+    ''' and argument types. Its body must also be equal after Trim and removal of spaces, tabs and
+    ''' CR. Otherwise it is dropped and recreated.
     ''' </summary>
     Private Function CompararFunciones(ByVal fxIdeal As List(Of EstructuraFunciones), ByVal fxActual As List(Of EstructuraFunciones)) As StringBuilder
 10:     Try
 
             Dim sql As New StringBuilder
-20:         For Each fActual In fxIdeal
+20:         For Each fIdeal In fxIdeal
 30:             Dim bndAct As Boolean = False
-40:             For Each fIdeal In fxActual
+40:             For Each fActual In fxActual
 
-50:                 If fActual.Nombre = fIdeal.Nombre Then
-60:                     If fActual.ValorRetorno = fIdeal.ValorRetorno Then
-70:                         Dim cuerpoIdeal As String = fActual.Body.Trim.Replace(" ", "")
+50:                 If fIdeal.Nombre = fActual.Nombre Then
+60:                     If fIdeal.ValorRetorno = fActual.ValorRetorno Then
+70:                         Dim cuerpoIdeal As String = fIdeal.Body.Trim.Replace(" ", "")
 80:                         cuerpoIdeal = cuerpoIdeal.Replace(vbCr, "")
 90:                         cuerpoIdeal = cuerpoIdeal.Replace(vbCrLf, "")
 100:                        cuerpoIdeal = cuerpoIdeal.Replace(vbTab, "")
-110:                        Dim cuerpoActual As String = fIdeal.Body.Trim.Replace(" ", "")
+110:                        Dim cuerpoActual As String = fActual.Body.Trim.Replace(" ", "")
 120:                        cuerpoActual = cuerpoActual.Replace(vbCr, "")
 130:                        cuerpoActual = cuerpoActual.Replace(vbCrLf, "")
 140:                        cuerpoActual = cuerpoActual.Replace(vbTab, "")
 150:                        If cuerpoIdeal = cuerpoActual Then
-160:                            If CompararArgumentos(fActual.Argumentos, fIdeal.Argumentos) Then
-170:                                If CompararArgumentos(fActual.TipoArgumento, fIdeal.TipoArgumento) Then
+160:                            If CompararArgumentos(fIdeal.Argumentos, fActual.Argumentos) Then
+170:                                If CompararArgumentos(fIdeal.TipoArgumento, fActual.TipoArgumento) Then
 180:                                    bndAct = True
 190:                                    Exit For
                                     End If
@@ -1028,7 +1027,7 @@ Public Class Estructura
 240:                End If
 250:            Next
 260:            If bndAct = False Then
-270:                sql.Append(FuncionActualizacion(fActual))
+270:                sql.Append(FuncionActualizacion(fIdeal))
 280:            End If
 
 290:        Next
@@ -1421,12 +1420,12 @@ Public Class Estructura
 140:            For Each row As String In TablasFila
 150:                Dim ColumnasFila() As String = row.Split(New Char() {"|"})
 
-160:                Dim ds As EstructuraTriggers = Nothing
+160:                Dim trigger As EstructuraTriggers = Nothing
 170:                Dim evento() As String = ColumnasFila(1).Split(New Char() {"~"})
 180:                Dim listaE As List(Of String) = evento.ToList
 
-190:                ds = New EstructuraTriggers(ColumnasFila(0), listaE, ColumnasFila(2), ColumnasFila(3), ColumnasFila(4), ColumnasFila(5))
-200:                lstT.Add(ds)
+190:                trigger = New EstructuraTriggers(ColumnasFila(0), listaE, ColumnasFila(2), ColumnasFila(3), ColumnasFila(4), ColumnasFila(5))
+200:                lstT.Add(trigger)
 
 210:            Next
 220:            Return lstT
