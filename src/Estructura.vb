@@ -54,7 +54,6 @@ Public Class Estructura
         Dim dtsTabla As DataSet = Nothing
 
         Dim dtTablas As DataTable = ObtenerTablas()
-        Dim dtEstructura As New DataTable
         Dim sql As String = "select table_name,column_name,column_default,is_nullable,data_type,character_maximum_length,udt_name,ordinal_position from information_schema.columns where table_name ='[tabla]' order by ordinal_position"
         Dim Sql2 As String = ""
         Dim i As Integer = 0
@@ -86,7 +85,6 @@ Public Class Estructura
     ''' </summary>
     Public Function CrearEstructuraDelIdeal() As Boolean
         Dim sql As New StringBuilder
-        Dim resultado As Boolean = False
         Dim dsTablas As DataSet = ObtenerEstructuraTodasLasTablas()
         For Each r As DataRow In dsTablas.Tables(0).Rows
 
@@ -127,7 +125,6 @@ Public Class Estructura
     Private Function CargarEstructuraIdeal() As DataTable
         Dim dt As DataTable
 
-        Dim sql As New StringBuilder
         Dim directorio As String = System.Environment.CurrentDirectory & "\ideal.ideal"
 
         Dim builder As New StringBuilder
@@ -240,9 +237,7 @@ Public Class Estructura
 
         For Each item In GrupIdeal
 
-            Dim dtt As New DataTable
-
-            dtt = item.Group.CopyToDataTable
+            Dim dtt As DataTable = item.Group.CopyToDataTable
 
             dtt.TableName = dtt.Rows(0)(0)
             ds.Tables.Add(dtt)
@@ -258,9 +253,7 @@ Public Class Estructura
 
         For Each item In GrupActual
 
-            Dim dtt As New DataTable
-
-            dtt = item.Group.CopyToDataTable
+            Dim dtt As DataTable = item.Group.CopyToDataTable
 
             dtt.TableName = dtt.Rows(0)(0)
             dsB.Tables.Add(dtt)
@@ -470,7 +463,7 @@ Public Class Estructura
 350:                            valores &= valor & ","
 
 360:                        Case "double precision", "real", "numeric"
-370:                            valores &= valor.ToString.Replace(",", ".") & ","
+370:                            valores &= valor.Replace(",", ".") & ","
 
 380:                        Case "ARRAY"
 390:                            MsgBox("Array")
@@ -505,7 +498,7 @@ Public Class Estructura
     Public Function GrabarDatosBasicos() As Boolean
         Try
 
-10:         Dim estructuraBaseActual As New List(Of EstructuraValores)
+10:         Dim estructuraBaseActual As List(Of EstructuraValores)
 
 20:         estructuraBaseActual = GenerarDatosBasicos()
 
@@ -541,7 +534,6 @@ Public Class Estructura
 
 
 10:         Dim estruct As New List(Of EstructuraValores)
-20:         Dim builder As New System.Text.StringBuilder
 
             ' A missing file yields an empty list, not Nothing, so no seed rows are inserted. The
             ' remainder after the last "⌂" is a single field and is dropped.
@@ -642,7 +634,7 @@ Public Class Estructura
             ' tables that have equal counts.
             Dim sqlIndices As New System.Text.StringBuilder
 20:         Dim sql As String = ""
-30:         Dim sqlt As String = "Select count(*),'[tabla]' as tabla from [tabla]"
+30:         Dim sqlt As String
 40:         Dim i As Integer = 0
 50:         For Each Tabla As String In ListaTablasDatos
 60:             sqlt = "Select count(*),'[tabla]' as tabla_name  from [tabla]"
@@ -774,7 +766,6 @@ Public Class Estructura
 120:            fun.ValorRetorno = r("prorettype")
 
 130:            Dim CA As Type = r("proargnames").GetType
-140:            Dim TA As Type = r("proargtypes").GetType
                 ' Argumentos is set only when proargnames comes back as an array, that is, when
                 ' the function has named arguments.
                 Dim Argumentos() As String
@@ -826,7 +817,7 @@ Public Class Estructura
 90:             If argumentos.Length > 1 Then
 100:                argumentos = argumentos.Substring(0, argumentos.Length - 1)
 110:            End If
-120:            sql.AppendLine(argumentos.ToString & "↕")
+120:            sql.AppendLine(argumentos & "↕")
 
 130:            Dim tipoArgumentos As String = ""
 140:            For Each f As String In r.TipoArgumento
@@ -874,7 +865,6 @@ Public Class Estructura
 
 
 10:         Dim estruct As New List(Of EstructuraFunciones)
-20:         Dim builder As New System.Text.StringBuilder
 
             Dim Info As String
 30:         Info = System.Environment.CurrentDirectory & "\idealFun.ideal"
@@ -1397,7 +1387,6 @@ Public Class Estructura
         Try
 
 
-10:         Dim builder As New System.Text.StringBuilder
 
             Dim Info As String
 20:         Info = System.Environment.CurrentDirectory & "\idealTri.ideal"
@@ -1600,7 +1589,7 @@ Public Class Estructura
 260:            File.Delete(directorio1)
 270:        End If
 280:        Dim escritor1 As TextWriter = New StreamWriter(directorio1)
-290:        escritor1.Write(sql.ToString)
+290:        escritor1.Write(sql)
 300:        escritor1.Flush()
 310:        escritor1.Close()
 320:        escritor1 = Nothing
@@ -1647,7 +1636,7 @@ Public Class Estructura
 70:                 File.Delete(directorio1)
 80:             End If
 90:             Dim escritor1 As TextWriter = New StreamWriter(directorio1)
-100:            escritor1.Write(sql.ToString)
+100:            escritor1.Write(sql)
 110:            escritor1.Flush()
 120:            escritor1.Close()
 130:            escritor1 = Nothing
